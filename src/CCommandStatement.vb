@@ -410,7 +410,7 @@ Public Class CCommandFlowClass
 
 	Public ReadOnly Property IsRead() As Boolean
 		Get
-			Return m_CmdType = CCommand.eType.read
+			Return m_CmdType = CCommand.eType.ctRead
 		End Get
 	End Property
 

@@ -310,7 +310,7 @@ Public MustInherit Class CTransServer
 		aList = Nothing
 		' Orders without a validate type use the requested command type. All other orders go
 		' through the validation read.
-		If aOrder2.ValidateType = COrder.eValidateType.ValNone Then
+		If aOrder2.ValidateType = COrder.eValidateType.None Then
 			aList = CreateAsyncCommandList(aCmdType, aOrder, apCallback, anResult)
 		Else
 			aList = CreateValidateCommandList(aOrder, apCallback, anResult)
@@ -622,7 +622,7 @@ Public MustInherit Class CTransServer
 		If aOrder Is Nothing Then Return Nothing
 		Dim anResult As CProcessOrder.eState = CProcessOrder.eState.Unknown
 		' A validated order always yields read commands, the same as in the write variant.
-		If ((CType(aOrder, COrder).ValidateType = COrder.eValidateType.ValNone)) Then
+		If ((CType(aOrder, COrder).ValidateType = COrder.eValidateType.None)) Then
 			Return CreateAsyncCommandList(CCommand.eType.ctRead, aOrder, Nothing, anResult)
 		Else
 			Return CreateValidateCommandList(aOrder, Nothing, anResult)
@@ -642,7 +642,7 @@ Public MustInherit Class CTransServer
 		If aOrder Is Nothing Then Return Nothing
 		Dim anResult As CProcessOrder.eState = CProcessOrder.eState.Unknown
 		' A validated order yields read commands here too, not write commands.
-		If ((CType(aOrder, COrder).ValidateType = COrder.eValidateType.ValNone)) Then
+		If ((CType(aOrder, COrder).ValidateType = COrder.eValidateType.None)) Then
 			Return CreateAsyncCommandList(CCommand.eType.ctWrite, aOrder, Nothing, anResult)
 		Else
 			Return CreateValidateCommandList(aOrder, Nothing, anResult)
