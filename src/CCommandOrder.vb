@@ -66,6 +66,18 @@ Public Class CCommandOrder
 		End Get
 	End Property
 
+	''' <summary>A read of a statement transfers its given values: they are the request parameters.</summary>
+	Public Overrides ReadOnly Property TransIdList() As CProcessTransIdList
+		Get
+			If Not m_bLoaded OrElse IsWrite Then Return MyBase.TransIdList
+			Dim aIds(Tags.Count - 1) As IProcessTransId
+			For i As Integer = 0 To Tags.Count - 1
+				aIds(i) = Tags(i).TransId
+			Next
+			Return New CProcessTransIdList(aIds, m_Statement.Values)
+		End Get
+	End Property
+
 	''' <summary>The flow class whose current statement's items this order reports.</summary>
 	Friend Sub SetFlowClass(ByVal aFlowClass As CCommandFlowClass)
 		m_FlowClass = aFlowClass

@@ -117,7 +117,7 @@ Namespace MIDETRA.DTM.Model.CommunicationModel
 			Dim aValues As New ArrayList
 			If aType = CCommand.eType.ctRead Then
 				For i As Integer = 0 To aIds.Count - 1
-					If aIds.Value(i).ToString() <> String.Empty Then
+					If Not aIds.Value(i) Is Nothing Then
 						aKeys.Add(aIds(i).ServerKey)
 						aValues.Add(aIds.Value(i))
 					End If
@@ -125,7 +125,7 @@ Namespace MIDETRA.DTM.Model.CommunicationModel
 			End If
 			Dim aList As New CCommandList
 			For i As Integer = 0 To aIds.Count - 1
-				If aType = CCommand.eType.ctRead AndAlso aIds.Value(i).ToString() <> String.Empty Then Continue For
+				If aType = CCommand.eType.ctRead AndAlso Not aIds.Value(i) Is Nothing Then Continue For
 				If Allows(aIds(i).ServerKey, aType) Then
 					aList.Add(New CCommand(aIds(i).ServerKey, aType, i, aIds.Value(i), DirectCast(aKeys.ToArray(GetType(String)), String()), _
 										   DirectCast(aValues.ToArray(GetType(CProcessValue)), CProcessValue()), m_LanguageTable))

@@ -102,9 +102,16 @@ Namespace ICS.Libraries.ProcessModel
 			End Get
 		End Property
 
-		Public ReadOnly Property TransIdList() As CProcessTransIdList
+		''' <summary>The tags' ids; a write transfers the tags' values, a read none.</summary>
+		Public Overridable ReadOnly Property TransIdList() As CProcessTransIdList
 			Get
-				Return New CProcessTransIdList(m_Tags)
+				Dim aIds(m_Tags.Count - 1) As IProcessTransId
+				Dim aValues(m_Tags.Count - 1) As CProcessValue
+				For i As Integer = 0 To m_Tags.Count - 1
+					aIds(i) = m_Tags(i).TransId
+					If Not m_bRead Then aValues(i) = m_Tags(i).Value
+				Next
+				Return New CProcessTransIdList(aIds, aValues)
 			End Get
 		End Property
 

@@ -215,29 +215,31 @@ Namespace ICS.Libraries.ProcessModel
 		End Property
 	End Class
 
-	''' <summary>The transaction ids of an order's tags, with the tags' values.</summary>
+	''' <summary>The transaction ids of an order's tags, each with the value it transfers (Nothing for none).</summary>
 	Public Class CProcessTransIdList
-		Private m_Tags As CProcessTagList
+		Private m_Ids() As IProcessTransId
+		Private m_Values() As CProcessValue
 
-		Public Sub New(ByVal aTags As CProcessTagList)
-			m_Tags = aTags
+		Public Sub New(ByVal aIds() As IProcessTransId, ByVal aValues() As CProcessValue)
+			m_Ids = aIds
+			m_Values = aValues
 		End Sub
 
 		Public ReadOnly Property Count() As Integer
 			Get
-				Return m_Tags.Count
+				Return m_Ids.Length
 			End Get
 		End Property
 
 		Default Public ReadOnly Property Item(ByVal anIndex As Integer) As IProcessTransId
 			Get
-				Return m_Tags(anIndex).TransId
+				Return m_Ids(anIndex)
 			End Get
 		End Property
 
 		Public ReadOnly Property Value(ByVal anIndex As Integer) As CProcessValue
 			Get
-				Return m_Tags(anIndex).Value
+				Return m_Values(anIndex)
 			End Get
 		End Property
 	End Class
