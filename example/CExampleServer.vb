@@ -59,9 +59,15 @@ Public Class CExampleServer
 	End Sub
 
 	Protected Overrides Function ReadCommandList(ByVal aCommandList As CAsyncCommandList) As Boolean
-		m_Device.Execute(aCommandList, Sub(aResult) ExecuteCompleted(aCommandList, aResult))
+		m_Device.Execute(aCommandList, Sub(aResult) Completed(aCommandList, aResult))
 		Return True
 	End Function
+
+	''' <summary>A device that stops answering has lost its connection: the clients are told.</summary>
+	Private Sub Completed(ByVal aCommandList As CAsyncCommandList, ByVal aResult As CCommandList.eTransResult)
+		ExecuteCompleted(aCommandList, aResult)
+		If aResult = CCommandList.eTransResult.Failed Then OnTerminateGUI()
+	End Sub
 
 	Protected Overrides Function WriteCommandList(ByVal aCommandList As CAsyncCommandList) As Boolean
 		Return ReadCommandList(aCommandList)

@@ -245,29 +245,13 @@ Namespace MIDETRA.DTM.Model.CommunicationModel
 	End Class
 
 	Public Class CCommandList
+		Inherits List(Of CCommand)
+
 		Public Enum eTransResult
 			Success = 0
 			Failed = 1
 			Canceled = 2
 		End Enum
-
-		Private m_Commands As New ArrayList
-
-		Public Sub Add(ByVal aCommand As CCommand)
-			m_Commands.Add(aCommand)
-		End Sub
-
-		Public ReadOnly Property Count() As Integer
-			Get
-				Return m_Commands.Count
-			End Get
-		End Property
-
-		Default Public ReadOnly Property Item(ByVal anIndex As Integer) As CCommand
-			Get
-				Return DirectCast(m_Commands(anIndex), CCommand)
-			End Get
-		End Property
 	End Class
 
 	''' <summary>The commands of one order while they run; Invoke hands the answers to the order.</summary>
@@ -287,9 +271,7 @@ Namespace MIDETRA.DTM.Model.CommunicationModel
 		Public Shared Function CreateFrom(ByVal aList As CCommandList, ByVal aOrder As CProcessOrder, ByVal apCallback As CProcessOrder.ProcessCallbackDelegate) As CAsyncCommandList
 			If aList Is Nothing OrElse aList.Count = 0 OrElse aOrder Is Nothing Then Return Nothing
 			Dim aAsync As New CAsyncCommandList(aOrder, apCallback)
-			For i As Integer = 0 To aList.Count - 1
-				aAsync.Add(aList(i))
-			Next
+			aAsync.AddRange(aList)
 			Return aAsync
 		End Function
 
@@ -341,8 +323,7 @@ Namespace MIDETRA.DTM.Model.CommunicationModel
 		''' the callback gets the order.
 		''' </summary>
 		Public Function Invoke(ByVal aResult As CCommandList.eTransResult) As Boolean
-			For i As Integer = 0 To Count - 1
-				Dim aCommand As CCommand = Item(i)
+			For Each aCommand As CCommand In Me
 				If aCommand.ResponseCode Is Nothing Then aCommand.SetResponse(1, 0, 0, Nothing)
 				Dim aTag As CProcessTag = m_Order.Tags(aCommand.Index)
 				aTag.ErrorCode = aCommand.ResponseCode

@@ -97,7 +97,15 @@ Namespace MIDETRA.DTM.Model.DataModel
 			End Get
 		End Property
 
-		''' <summary>The cell as text; empty for a missing column or value.</summary>
+		''' <summary>The first row whose column holds the value; Nothing if none.</summary>
+		Public Shared Function FindRow(ByVal aTable As DataTable, ByVal astrColumn As String, ByVal astrValue As String) As DataRow
+			For Each aRow As DataRow In aTable.Rows
+				If Item(aRow, astrColumn) = astrValue Then Return aRow
+			Next
+			Return Nothing
+		End Function
+
+		''' <summary>The cell as text; empty for a missing row, column or value.</summary>
 		Public Shared Function Item(ByVal aRow As DataRow, ByVal astrColumn As String) As String
 			If aRow Is Nothing OrElse Not aRow.Table.Columns.Contains(astrColumn) Then Return String.Empty
 			Return Convert.ToString(aRow(astrColumn))
@@ -229,27 +237,14 @@ Namespace MIDETRA.DTM.Model.DataModel
 			Dim aMain As DataTable = m_Database.Table(CMainParameterTable.BlockName)
 			If aMain Is Nothing Then aMain = m_Database.AddTable(CZenvitecBlockDesc.NewParameterTable(CMainParameterTable.BlockName))
 			For Each aParam As String() In aDesc.Parameters
-				If IndexOf(aMain, aParam(0)) < 0 Then
-					Dim aRow As DataRow = aMain.NewRow()
-					aRow("Name") = aParam(0)
-					aRow("Type") = aParam(1)
-					aRow("Default") = aParam(2)
-					aMain.Rows.Add(aRow)
-				End If
+				If CModelDatabase.FindRow(aMain, "Name", aParam(0)) Is Nothing Then aMain.Rows.Add(aParam(0), aParam(1), aParam(2))
 			Next
-			Dim nMain As Integer = IndexOf(aBlocks, CMainParameterTable.BlockName)
-			If nMain >= 0 Then aBlocks.Rows.RemoveAt(nMain)
+			Dim aMainRow As DataRow = CModelDatabase.FindRow(aBlocks, "Name", CMainParameterTable.BlockName)
+			If Not aMainRow Is Nothing Then aBlocks.Rows.Remove(aMainRow)
 			Dim aFirst As DataRow = aBlocks.NewRow()
 			aFirst("Name") = CMainParameterTable.BlockName
 			aBlocks.Rows.InsertAt(aFirst, 0)
 			Return True
-		End Function
-
-		Private Shared Function IndexOf(ByVal aTable As DataTable, ByVal astrName As String) As Integer
-			For i As Integer = 0 To aTable.Rows.Count - 1
-				If CModelDatabase.Item(aTable.Rows(i), "Name") = astrName Then Return i
-			Next
-			Return -1
 		End Function
 	End Class
 
@@ -286,23 +281,16 @@ Namespace MIDETRA.DTM.Model.DataModel
 			End Get
 		End Property
 
-		Private Function GetRow(ByVal astrType As String) As DataRow
-			For Each aRow As DataRow In m_Table.Rows
-				If CModelDatabase.Item(aRow, "Type") = astrType Then Return aRow
-			Next
-			Return Nothing
-		End Function
-
 		''' <summary>The primary protocol, empty when the table names none.</summary>
 		Public ReadOnly Property PrimProtocol() As String
 			Get
-				Return CModelDatabase.Item(GetRow("PROTOCOL"), "Name")
+				Return CModelDatabase.Item(CModelDatabase.FindRow(m_Table, "Type", "PROTOCOL"), "Name")
 			End Get
 		End Property
 
 		Public ReadOnly Property GlobalValidateRow() As DataRow
 			Get
-				Return GetRow("GLOBALVALIDATE")
+				Return CModelDatabase.FindRow(m_Table, "Type", "GLOBALVALIDATE")
 			End Get
 		End Property
 	End Class
@@ -328,19 +316,12 @@ Namespace MIDETRA.DTM.Model.DataModel
 			End Get
 		End Property
 
-		Private Function GetItem(ByVal astrType As String) As String
-			For Each aRow As DataRow In m_Table.Rows
-				If CModelDatabase.Item(aRow, "Type") = astrType Then Return CModelDatabase.Item(aRow, "Name")
-			Next
-			Return String.Empty
-		End Function
-
 		Public Function GetDeviceBase() As String
-			Return GetItem("DEVICEBASE")
+			Return CModelDatabase.Item(CModelDatabase.FindRow(m_Table, "Type", "DEVICEBASE"), "Name")
 		End Function
 
 		Public Function GetChannelBase() As String
-			Return GetItem("CHANNELBASE")
+			Return CModelDatabase.Item(CModelDatabase.FindRow(m_Table, "Type", "CHANNELBASE"), "Name")
 		End Function
 	End Class
 

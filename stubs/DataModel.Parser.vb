@@ -38,10 +38,7 @@ Namespace MIDETRA.DTM.Model.DataModel
 
 		''' <summary>The value column of the first row whose key column holds the key; empty if none.</summary>
 		Public Function GetRefItem(ByVal astrKeyColumn As String, ByVal astrValueColumn As String, ByVal astrKey As String) As String
-			For Each aRow As DataRow In m_Table.Rows
-				If CModelDatabase.Item(aRow, astrKeyColumn) = astrKey Then Return CModelDatabase.Item(aRow, astrValueColumn)
-			Next
-			Return String.Empty
+			Return CModelDatabase.Item(CModelDatabase.FindRow(m_Table, astrKeyColumn, astrKey), astrValueColumn)
 		End Function
 
 		Public ReadOnly Property RowCount() As Integer

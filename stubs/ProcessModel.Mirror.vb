@@ -100,8 +100,8 @@ Namespace ICS.Libraries.ProcessModel
 		Private Function LoadStartValues(ByVal aModelBase As CProcessModelBase) As Boolean
 			If Not aModelBase.IsWriteStartValues Then Return True
 			Dim aData As CProcessBlockData = aModelBase.CreateBlockData()
-			For i As Integer = 0 To m_Blocks.Count - 1
-				If Not aData.Load(m_Blocks(i)) Then Return False
+			For Each aBlock As CProcessBlock In m_Blocks
+				If Not aData.Load(aBlock) Then Return False
 			Next
 			Return True
 		End Function
@@ -125,17 +125,21 @@ Namespace ICS.Libraries.ProcessModel
 
 		''' <summary>Gives every tag without a transaction id one from the server.</summary>
 		Protected Overridable Function ResolveTags(ByVal abForced As Boolean) As Boolean
-			For i As Integer = 0 To m_Blocks.Count - 1
-				Dim aBlock As CProcessBlock = m_Blocks(i)
-				For j As Integer = 0 To aBlock.Tags.Count - 1
-					Dim aTag As CProcessTag = aBlock.Tags(j)
-					If aTag.TransId Is Nothing Then
-						aTag.TransId = m_Provider.GetTransId(aBlock.Name, aTag.Name, aTag.TypeCode, New CProcessTransId(m_nMirrorId))
-						m_MaxTransId = aTag.TransId
-					End If
-				Next
+			For Each aTag As CProcessTag In AllTags()
+				If aTag.TransId Is Nothing Then
+					aTag.TransId = m_Provider.GetTransId(aTag.Block.Name, aTag.Name, aTag.TypeCode, New CProcessTransId(m_nMirrorId))
+					m_MaxTransId = aTag.TransId
+				End If
 			Next
 			Return True
+		End Function
+
+		Private Iterator Function AllTags() As IEnumerable(Of CProcessTag)
+			For Each aBlock As CProcessBlock In m_Blocks
+				For Each aTag As CProcessTag In aBlock.Tags
+					Yield aTag
+				Next
+			Next
 		End Function
 
 		Public Function ResolveTagsWait(ByVal abForced As Boolean) As Boolean
@@ -159,17 +163,11 @@ Namespace ICS.Libraries.ProcessModel
 		End Property
 
 		Public Function GetBlock(ByVal aKey As CProcessKey) As CProcessBlock
-			For i As Integer = 0 To m_Blocks.Count - 1
-				If m_Blocks(i).Key.Equals(aKey) Then Return m_Blocks(i)
-			Next
-			Return Nothing
+			Return m_Blocks.Find(Function(aBlock) aBlock.Key.Equals(aKey))
 		End Function
 
 		Private Shared Function FindGroup(ByVal aGroups As CProcessGroupList, ByVal astrName As String) As CProcessGroup
-			For i As Integer = 0 To aGroups.Count - 1
-				If aGroups(i).Name = astrName Then Return aGroups(i)
-			Next
-			Return Nothing
+			Return aGroups.Find(Function(aGroup) aGroup.Name = astrName)
 		End Function
 
 		Public Function GetGroup(ByVal astrName As String) As CProcessGroup
@@ -187,8 +185,8 @@ Namespace ICS.Libraries.ProcessModel
 
 		Private Shared Sub AddTree(ByVal aList As CProcessGroupList, ByVal aGroup As CProcessGroup)
 			aList.Add(aGroup)
-			For i As Integer = 0 To aGroup.Children.Count - 1
-				AddTree(aList, aGroup.Children(i))
+			For Each aChild As CProcessGroup In aGroup.Children
+				AddTree(aList, aChild)
 			Next
 		End Sub
 
@@ -242,32 +240,23 @@ Namespace ICS.Libraries.ProcessModel
 #Region "Server keys"
 		''' <summary>Asks the server for the server key of every tag, then lets it set up the connected state.</summary>
 		Public Sub ReadServerTransId()
-			For i As Integer = 0 To m_Blocks.Count - 1
-				Dim aBlock As CProcessBlock = m_Blocks(i)
-				For j As Integer = 0 To aBlock.Tags.Count - 1
-					Dim aTag As CProcessTag = aBlock.Tags(j)
-					aTag.TransId = m_Provider.GetTransId(aBlock.Name, aTag.Name, aTag.TypeCode, aTag.TransId)
-				Next
+			For Each aTag As CProcessTag In AllTags()
+				aTag.TransId = m_Provider.GetTransId(aTag.Block.Name, aTag.Name, aTag.TypeCode, aTag.TransId)
 			Next
 			m_Provider.InitASR()
 		End Sub
 
 		Public Sub ClearServerTransId()
-			For i As Integer = 0 To m_Blocks.Count - 1
-				Dim aBlock As CProcessBlock = m_Blocks(i)
-				For j As Integer = 0 To aBlock.Tags.Count - 1
-					If Not aBlock.Tags(j).TransId Is Nothing Then aBlock.Tags(j).TransId.ServerKey = String.Empty
-				Next
+			For Each aTag As CProcessTag In AllTags()
+				If Not aTag.TransId Is Nothing Then aTag.TransId.ServerKey = String.Empty
 			Next
 		End Sub
 
 		Public ReadOnly Property TransIdArray() As CProcessTransIdArray
 			Get
 				Dim aArray As New CProcessTransIdArray
-				For i As Integer = 0 To m_Blocks.Count - 1
-					For j As Integer = 0 To m_Blocks(i).Tags.Count - 1
-						aArray.Add(m_Blocks(i).Tags(j).TransId)
-					Next
+				For Each aTag As CProcessTag In AllTags()
+					aArray.Add(aTag.TransId)
 				Next
 				Return aArray
 			End Get

@@ -191,28 +191,13 @@ Namespace ICS.Libraries.ProcessModel
 	End Class
 
 	Public Class CProcessTagList
-		Private m_Tags As New ArrayList
+		Inherits List(Of CProcessTag)
 
+		''' <summary>Makes room for anCount tags, after removing all unless abClear is False.</summary>
 		Public Sub Alloc(ByVal anCount As Integer, Optional ByVal abClear As Boolean = True)
-			If abClear Then m_Tags.Clear()
-			m_Tags.Capacity = Math.Max(m_Tags.Capacity, anCount)
+			If abClear Then Clear()
+			Capacity = Math.Max(Capacity, anCount)
 		End Sub
-
-		Public Sub Add(ByVal aTag As CProcessTag)
-			m_Tags.Add(aTag)
-		End Sub
-
-		Public ReadOnly Property Count() As Integer
-			Get
-				Return m_Tags.Count
-			End Get
-		End Property
-
-		Default Public ReadOnly Property Item(ByVal anIndex As Integer) As CProcessTag
-			Get
-				Return DirectCast(m_Tags(anIndex), CProcessTag)
-			End Get
-		End Property
 	End Class
 
 	''' <summary>The transaction ids of an order's tags, each with the value it transfers (Nothing for none).</summary>
@@ -246,23 +231,7 @@ Namespace ICS.Libraries.ProcessModel
 
 	''' <summary>All transaction ids of a mirror.</summary>
 	Public Class CProcessTransIdArray
-		Private m_Ids As New ArrayList
-
-		Public Sub Add(ByVal aTransId As IProcessTransId)
-			m_Ids.Add(aTransId)
-		End Sub
-
-		Public ReadOnly Property Count() As Integer
-			Get
-				Return m_Ids.Count
-			End Get
-		End Property
-
-		Default Public ReadOnly Property Item(ByVal anIndex As Integer) As IProcessTransId
-			Get
-				Return DirectCast(m_Ids(anIndex), IProcessTransId)
-			End Get
-		End Property
+		Inherits List(Of IProcessTransId)
 	End Class
 
 	Public Class CProcessBlock
@@ -299,44 +268,23 @@ Namespace ICS.Libraries.ProcessModel
 		End Sub
 
 		Public Function GetTag(ByVal astrName As String) As CProcessTag
-			For i As Integer = 0 To m_Tags.Count - 1
-				If m_Tags(i).Name = astrName Then Return m_Tags(i)
-			Next
-			Return Nothing
+			Return m_Tags.Find(Function(aTag) aTag.Name = astrName)
 		End Function
 	End Class
 
 	Public Class CProcessBlockList
-		Private m_Blocks As New ArrayList
+		Inherits List(Of CProcessBlock)
 
 		Public Sub Alloc(ByVal anCount As Integer, ByVal abClear As Boolean)
-			If abClear Then m_Blocks.Clear()
-			m_Blocks.Capacity = Math.Max(m_Blocks.Capacity, anCount)
+			If abClear Then Clear()
+			Capacity = Math.Max(Capacity, anCount)
 		End Sub
-
-		Public Sub Add(ByVal aBlock As CProcessBlock)
-			m_Blocks.Add(aBlock)
-		End Sub
-
-		Public ReadOnly Property Count() As Integer
-			Get
-				Return m_Blocks.Count
-			End Get
-		End Property
-
-		''' <summary>Nothing for an index outside the list.</summary>
-		Default Public ReadOnly Property Item(ByVal anIndex As Integer) As CProcessBlock
-			Get
-				If anIndex < 0 OrElse anIndex >= m_Blocks.Count Then Return Nothing
-				Return DirectCast(m_Blocks(anIndex), CProcessBlock)
-			End Get
-		End Property
 
 		''' <summary>The tag that holds this very transaction id.</summary>
 		Public Function GetTag(ByVal aTransId As IProcessTransId) As CProcessTag
-			For Each aBlock As CProcessBlock In m_Blocks
-				For i As Integer = 0 To aBlock.Tags.Count - 1
-					If aBlock.Tags(i).TransId Is aTransId Then Return aBlock.Tags(i)
+			For Each aBlock As CProcessBlock In Me
+				For Each aTag As CProcessTag In aBlock.Tags
+					If aTag.TransId Is aTransId Then Return aTag
 				Next
 			Next
 			Return Nothing
@@ -385,23 +333,7 @@ Namespace ICS.Libraries.ProcessModel
 	End Class
 
 	Public Class CProcessGroupList
-		Private m_Groups As New ArrayList
-
-		Public Sub Add(ByVal aGroup As CProcessGroup)
-			m_Groups.Add(aGroup)
-		End Sub
-
-		Public ReadOnly Property Count() As Integer
-			Get
-				Return m_Groups.Count
-			End Get
-		End Property
-
-		Default Public ReadOnly Property Item(ByVal anIndex As Integer) As CProcessGroup
-			Get
-				Return DirectCast(m_Groups(anIndex), CProcessGroup)
-			End Get
-		End Property
+		Inherits List(Of CProcessGroup)
 	End Class
 
 End Namespace
