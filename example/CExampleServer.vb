@@ -25,6 +25,13 @@ Public Class CExampleServer
 	''' <summary>The language the model base opens first.</summary>
 	Public Property LCID() As Integer = 1033
 
+	''' <summary>The model bases created later open the language too.</summary>
+	Public Overrides Function SetLanguage(ByVal anLCID As Integer) As Boolean
+		If Not MyBase.SetLanguage(anLCID) Then Return False
+		LCID = anLCID
+		Return True
+	End Function
+
 	Protected Overrides Function CreateModelBase() As CProcessModelBase
 		Dim aCreators As New CZenvitecModelBase.TCreators("HART", AddressOf NewCommunicationBase, AddressOf NewCommunicationModule, _
 														  AddressOf NewChannelBase, AddressOf NewChannelModule)
@@ -32,7 +39,7 @@ Public Class CExampleServer
 	End Function
 
 	Private Shared Function OpenPart(ByVal aDatabase As CZenvitecModelDatabase, ByVal astrFileName As String) As CModelDatabase
-		Return New CModelDatabase(Path.Combine(aDatabase.RootPath, astrFileName), "DTMDictionary", aDatabase.EventLog)
+		Return New CModelDatabase(Path.Combine(aDatabase.RootPath, astrFileName), "DTMDictionary", aDatabase.EventLog, aDatabase.Language)
 	End Function
 
 	Private Shared Function NewCommunicationBase(ByVal aDatabase As CZenvitecModelDatabase, ByVal astrFileName As String, ByVal astrProtocol As String) As CZenvitecCommunicationBase

@@ -908,6 +908,7 @@ Public MustInherit Class CMirror
     Dim nLogErrorsMode As Integer = 0
     aValue.GetConvertValue(nLogErrorsMode)
     SetLogErrorMode(nLogErrorsMode)
+    Return True
   End Function
 #End Region
 

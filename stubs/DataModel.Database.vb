@@ -15,15 +15,24 @@ Namespace MIDETRA.DTM.Model.DataModel
 	Public Class CModelDatabase
 		Private m_strPath As String
 		Private m_strDictionary As String
+		Private m_strLanguage As String
 		Protected m_EventLog As IEventLog
 		Private m_Data As DataSet = Nothing
 		Private m_LanguageTable As CZenvitecLanguageTable = Nothing
 
-		Public Sub New(ByVal astrPath As String, ByVal astrDictionary As String, ByVal aEventLog As IEventLog)
+		''' <summary>astrLanguage (ISO 639-2) is the language Open loads first.</summary>
+		Public Sub New(ByVal astrPath As String, ByVal astrDictionary As String, ByVal aEventLog As IEventLog, ByVal astrLanguage As String)
 			m_strPath = astrPath
 			m_strDictionary = astrDictionary
 			m_EventLog = aEventLog
+			m_strLanguage = astrLanguage
 		End Sub
+
+		Public ReadOnly Property Language() As String
+			Get
+				Return m_strLanguage
+			End Get
+		End Property
 
 		Public ReadOnly Property FilePath() As String
 			Get
@@ -31,16 +40,20 @@ Namespace MIDETRA.DTM.Model.DataModel
 			End Get
 		End Property
 
-		''' <summary>Reads the file; False (traced) when it is missing or malformed.</summary>
-		Public Overridable Function Open() As Boolean
+		''' <summary>Reads the file and the texts of the first language; False (traced) when the file is missing or malformed.</summary>
+		Public Function Open() As Boolean
 			If Not m_Data Is Nothing Then Return True
 			Try
 				m_Data = CDatabaseFile.Read(m_strPath)
 			Catch ex As Exception
 				CTraceLog.TraceErrorExceptionCC(m_EventLog, ex)
 			End Try
-			If m_Data Is Nothing Then CTraceLog.TraceErrorCC(m_EventLog, "cannot open database {0}", m_strPath)
-			Return Not m_Data Is Nothing
+			If m_Data Is Nothing Then
+				CTraceLog.TraceErrorCC(m_EventLog, "cannot open database {0}", m_strPath)
+				Return False
+			End If
+			OpenLanguage(m_strLanguage)
+			Return True
 		End Function
 
 		Public Sub Close()
@@ -165,13 +178,11 @@ Namespace MIDETRA.DTM.Model.DataModel
 
 		Private m_strRootPath As String
 		Private m_Version As CVersionDesc
-		Private m_DictionaryDesc As CDictionaryDesc
 
 		Public Sub New(ByVal astrRootPath As String, ByVal astrFileName As String, ByVal aVersion As CVersionDesc, ByVal aDictionary As CDictionaryDesc, ByVal aEventLog As IEventLog)
-			MyBase.New(Path.Combine(astrRootPath, astrFileName), aDictionary.Dictionary, aEventLog)
+			MyBase.New(Path.Combine(astrRootPath, astrFileName), aDictionary.Dictionary, aEventLog, CDictionaryDesc.LCIDToThreeLetterISO(aDictionary.LCID))
 			m_strRootPath = astrRootPath
 			m_Version = aVersion
-			m_DictionaryDesc = aDictionary
 		End Sub
 
 		Public ReadOnly Property RootPath() As String
@@ -185,14 +196,6 @@ Namespace MIDETRA.DTM.Model.DataModel
 				Return m_EventLog
 			End Get
 		End Property
-
-		''' <summary>Also opens the language the dictionary description starts in.</summary>
-		Public Overrides Function Open() As Boolean
-			If IsOpen Then Return True
-			If Not MyBase.Open() Then Return False
-			OpenLanguage(CDictionaryDesc.LCIDToThreeLetterISO(m_DictionaryDesc.LCID))
-			Return True
-		End Function
 
 		Public ReadOnly Property Database() As CZenvitecDatabase
 			Get
