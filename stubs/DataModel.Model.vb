@@ -485,13 +485,10 @@ Namespace MIDETRA.DTM.Model.DataModel
 
 	''' <summary>A transaction id that the SDC table gives a server key.</summary>
 	Public Class CSDCTransId
-		Implements IProcessTransId
-
-		Private m_TransId As IProcessTransId
-		Private m_strServerKey As String = String.Empty
+		Inherits CProcessTransId
 
 		Public Sub New(ByVal aTransId As IProcessTransId)
-			m_TransId = aTransId
+			MyBase.New(aTransId)
 		End Sub
 
 		''' <summary>An id for a transfer of the device item itself, without a tag of the model.</summary>
@@ -500,34 +497,6 @@ Namespace MIDETRA.DTM.Model.DataModel
 			aTransId.ServerKey = astrServerKey
 			Return aTransId
 		End Function
-
-		Public Property ServerKey() As String Implements IProcessTransId.ServerKey
-			Get
-				Return m_strServerKey
-			End Get
-			Set(ByVal Value As String)
-				m_strServerKey = Value
-			End Set
-		End Property
-
-		Public ReadOnly Property MirrorId() As Integer Implements IProcessTransId.MirrorId
-			Get
-				Return m_TransId.MirrorId
-			End Get
-		End Property
-
-		Public ReadOnly Property IsDefined() As Boolean Implements IProcessTransId.IsDefined
-			Get
-				Return m_TransId.IsDefined
-			End Get
-		End Property
-
-		''' <summary>Valid as long as the device knows it under a server key.</summary>
-		Public ReadOnly Property IsValid() As Boolean Implements IProcessTransId.IsValid
-			Get
-				Return m_strServerKey <> String.Empty
-			End Get
-		End Property
 	End Class
 
 End Namespace

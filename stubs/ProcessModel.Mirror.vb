@@ -287,14 +287,14 @@ Namespace ICS.Libraries.ProcessModel
 		End Function
 
 		Public Function AsyncReadTagList(ByVal aTags As CProcessTagList, ByVal aClient As CProcessOrderClient, ByVal aTransArgs() As Object) As Boolean
-			Dim aOrder As CProcessOrder = GetAsyncReadOrder(aTags, aClient, aTransArgs)
-			If aOrder Is Nothing Then Return False
-			ConfirmOrder(aOrder)
-			Return PostOrder(aOrder)
+			Return ConfirmAndPost(GetAsyncReadOrder(aTags, aClient, aTransArgs))
 		End Function
 
 		Public Function AsyncWriteTagList(ByVal aTags As CProcessTagList, ByVal aClient As CProcessOrderClient, ByVal aTransArgs() As Object) As Boolean
-			Dim aOrder As CProcessOrder = GetAsyncWriteOrder(aTags, aClient, aTransArgs)
+			Return ConfirmAndPost(GetAsyncWriteOrder(aTags, aClient, aTransArgs))
+		End Function
+
+		Private Function ConfirmAndPost(ByVal aOrder As CProcessOrder) As Boolean
 			If aOrder Is Nothing Then Return False
 			ConfirmOrder(aOrder)
 			Return PostOrder(aOrder)

@@ -28,6 +28,14 @@ Namespace ICS.Libraries.ProcessModel
 			m_nTagId = anTagId
 		End Sub
 
+		''' <summary>A copy of the id.</summary>
+		Protected Sub New(ByVal aTransId As IProcessTransId)
+			Dim aId As CProcessTransId = DirectCast(aTransId, CProcessTransId)
+			m_nMirrorId = aId.m_nMirrorId
+			m_nTagId = aId.m_nTagId
+			m_strServerKey = aId.m_strServerKey
+		End Sub
+
 		Public Property ServerKey() As String Implements IProcessTransId.ServerKey
 			Get
 				Return m_strServerKey
@@ -49,9 +57,10 @@ Namespace ICS.Libraries.ProcessModel
 			End Get
 		End Property
 
+		''' <summary>Valid as long as the device knows it under a server key.</summary>
 		Public ReadOnly Property IsValid() As Boolean Implements IProcessTransId.IsValid
 			Get
-				Return IsDefined AndAlso m_strServerKey <> String.Empty
+				Return m_strServerKey <> String.Empty
 			End Get
 		End Property
 	End Class
