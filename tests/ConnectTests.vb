@@ -99,6 +99,7 @@ Public Class ConnectTests
 	<InlineData("HartCommands.zdb", "", Nothing, 0)>
 	<InlineData("Device.zdb", "\t(VERSION|VALIDATE)(?=\t_LANGUAGE)", vbTab, 1)>
 	<InlineData("Device.zdb", "PROTOCOL\tHART", "PROTOCOL" & vbTab & "PROFIBUS", 0)>
+	<InlineData("Device.zdb", "PROTOCOL\tHART\n", "", 0)>
 	Public Sub ConnectFailsOnAnIncompleteModel(ByVal astrFile As String, ByVal astrOld As String, ByVal astrNew As String, ByVal anState As Integer)
 		Dim aBench As New CTestBench(False, ChangedModel(astrFile, astrOld, astrNew))
 		Assert.False(aBench.Server.CreateCommunicationModule())

@@ -120,22 +120,4 @@ Public Class ModelTests
 	Public Sub MissingDatabaseFailsInit()
 		Assert.False(NewMirror(Path.GetDirectoryName(Program.ModelPath)).Init())   ' the bin folder has no Device.zdb
 	End Sub
-
-	<Fact>
-	Public Sub NoProtocolLoadsButCannotConnect()
-		Dim strDir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-		Directory.CreateDirectory(strDir)
-		Try
-			For Each strFile As String In Directory.GetFiles(Program.ModelPath)
-				File.Copy(strFile, Path.Combine(strDir, Path.GetFileName(strFile)))
-			Next
-			Dim strDb As String = Path.Combine(strDir, CExampleServer.ModelFile)
-			File.WriteAllLines(strDb, Array.FindAll(File.ReadAllLines(strDb), Function(s) Not s.StartsWith("PROTOCOL" & vbTab)))
-			Assert.True(NewMirror(strDir).Init())
-			Assert.False(m_Server.CreateCommunicationModule())
-			Assert.Equal(0, m_Server.ConnectState)
-		Finally
-			Directory.Delete(strDir, True)
-		End Try
-	End Sub
 End Class
