@@ -177,12 +177,10 @@ Namespace MIDETRA.DTM.Model.DataModel
 		Inherits CModelDatabase
 
 		Private m_strRootPath As String
-		Private m_Version As CVersionDesc
 
 		Public Sub New(ByVal astrRootPath As String, ByVal astrFileName As String, ByVal aVersion As CVersionDesc, ByVal aDictionary As CDictionaryDesc, ByVal aEventLog As IEventLog)
 			MyBase.New(Path.Combine(astrRootPath, astrFileName), aDictionary.Dictionary, aEventLog, CDictionaryDesc.LCIDToThreeLetterISO(aDictionary.LCID))
 			m_strRootPath = astrRootPath
-			m_Version = aVersion
 		End Sub
 
 		Public ReadOnly Property RootPath() As String

@@ -153,15 +153,11 @@ Namespace MIDETRA.DTM.Model.DataModel
 	''' <summary>Parses the tables of a model database into depend tables and reference collections.</summary>
 	Public Class CZenvitecDependParser
 		Private m_Database As CZenvitecModelDatabase
-		Private m_Provider As IDependParseProvider
-		Private m_EventLog As IEventLog
 		Private m_Blocks As New CProcessBlockList
 		Private m_Collection As New CParserCollection(Nothing, Nothing, Nothing, Nothing)
 
 		Public Sub New(ByVal aDatabase As CZenvitecModelDatabase, ByVal aProvider As IDependParseProvider, ByVal aEventLog As IEventLog)
 			m_Database = aDatabase
-			m_Provider = aProvider
-			m_EventLog = aEventLog
 		End Sub
 
 		''' <summary>"@TEMP" references the parameter TEMP.</summary>
