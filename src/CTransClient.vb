@@ -115,11 +115,7 @@ Public Class CTransParamList
 	End Sub
 
 	Public Overrides Function GetParamList(ByVal abTransfer As Boolean) As CProcessTagList
-		Dim aTags As New ArrayList
-		For i As Integer = 0 To m_Tags.Count - 1
-			aTags.Add(m_Tags(i))
-		Next
-		Return GetParamList(aTags, abTransfer)
+		Return GetParamList(m_Tags, abTransfer)
 	End Function
 End Class
 
