@@ -23,9 +23,12 @@ Public Class CCommandOrder
 	Private m_FlowClass As CCommandFlowClass = Nothing
 	Private m_Statement As ICommandStatement = Nothing
 	Private m_bLoaded As Boolean = False
+	Private m_Mirror As CMirror
 
-	Public Sub New(ByVal anMirrorId As Integer)
+	''' <summary>aMirror translates the texts of the items' response codes.</summary>
+	Public Sub New(ByVal anMirrorId As Integer, ByVal aMirror As CMirror)
 		MyBase.New(anMirrorId)
+		m_Mirror = aMirror
 	End Sub
 
 	''' <summary>The dictionary key of the code's text, e.g. "coNoCommand".</summary>
@@ -52,7 +55,7 @@ Public Class CCommandOrder
 		SetFlowClass(aFlowClass)
 		If m_Statement Is Nothing Then Return
 		m_bLoaded = True
-		Dim aNoCommand As New CProcessTagErrorCode(eResponseCode.coNoCommand, CProcessTagErrorCode.eTier.App, GetResponseCodeKey(eResponseCode.coNoCommand))
+		Dim aNoCommand As New CProcessTagErrorCode(eResponseCode.coNoCommand, CProcessTagErrorCode.eTier.App, m_Mirror.GetDictonaryText(GetResponseCodeKey(eResponseCode.coNoCommand)))
 		For i As Integer = 0 To Math.Min(Tags.Count, m_Statement.Values.Length) - 1
 			Tags(i).Value = m_Statement.Values(i)
 			Tags(i).ErrorCode = aNoCommand

@@ -739,7 +739,7 @@ Public MustInherit Class CTransServer
 	''' <returns>The order</returns>
 	Public Overrides Function CreateProcessOrder() As CProcessOrder
 		' Each order starts from the mirror id of the mirror's highest transaction id.
-		Return New CCommandOrder(Me.Mirror.MaxTransId.MirrorId)
+		Return New CCommandOrder(Me.Mirror.MaxTransId.MirrorId, Me.Mirror)
 	End Function
 
 	''' <summary>save the read original values</summary>

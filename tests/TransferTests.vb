@@ -63,16 +63,23 @@ Public Class TransferTests
 		Assert.True(aBench.WaitEvents(1))
 		AssertError(aBench.Errors.Single(Function(e) e.Item = "0x9999"), CCommandOrder.eResponseCode.coNoCommand, "The device has no such item")
 
-		aBench.Communication.readAsyncGroup(New String() {"0x0101", ""})
+		' In a group, only the unknown item fails, with the same translated text.
+		aBench.Communication.readAsyncGroup(New String() {"0x0101", "0x9999"})
 		Assert.True(aBench.WaitEvents(3))
+		Assert.Equal(21.7, ReadOf(aBench, "0x0101").DoubleValue)
+		AssertError(aBench.Errors.Last(), CCommandOrder.eResponseCode.coNoCommand, "The device has no such item")
+		Assert.Equal("0x9999", aBench.Errors.Last().Item)
+
+		aBench.Communication.readAsyncGroup(New String() {"0x0101", ""})
+		Assert.True(aBench.WaitEvents(5))
 		For Each strKey As String In New String() {"0x0101", ""}
 			AssertError(aBench.Errors.Single(Function(e) e.Item = strKey), CCommandOrder.eResponseCode.coSDCEmpty, "Empty item key")
 		Next
 
 		aBench.Communication.readAsyncGroup(New String() {"0x0106", "0x0103"}, New String() {"1", "2", "3"}, New String() {"0x0105"})
-		Assert.True(aBench.WaitEvents(4))
+		Assert.True(aBench.WaitEvents(6))
 		AssertError(aBench.Errors.Single(Function(e) e.Item = "0x0105"), CCommandOrder.eResponseCode.coInvNumOfValues, "Wrong number of values")
-		Assert.Empty(aBench.Reads)
+		Assert.Single(aBench.Reads)
 	End Sub
 
 	<Fact>
