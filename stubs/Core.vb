@@ -79,6 +79,7 @@ Namespace ICS.Libraries.Core
 		Private m_nSignalState As eSignalState = eSignalState.Reset
 		Private m_bWorking As Boolean = False
 		Private m_bRunning As Boolean = False
+		Private m_bRestart As Boolean = False
 
 		Public Sub New(ByVal aSpan As TimeSpan, ByVal apDoWork As DoWorkDelegate, ByVal aArgs() As Object)
 			m_Span = aSpan
@@ -109,11 +110,15 @@ Namespace ICS.Libraries.Core
 			m_pTerminated = apTerminated
 		End Sub
 
-		''' <summary>(Re)starts the job with the span: the first step runs at once and validates again.</summary>
+		''' <summary>
+		''' (Re)starts the job with the span: the first step runs at once and validates again; while
+		''' a step is working, as soon as that step ends.
+		''' </summary>
 		Public Function Start(ByVal aSpan As TimeSpan) As Boolean
 			SyncLock Me
 				m_Span = aSpan
 				m_nSignalState = eSignalState.Reset
+				m_bRestart = m_bWorking
 				m_bRunning = True
 				If m_Timer Is Nothing Then m_Timer = New Threading.Timer(AddressOf OnTimer)
 				m_Timer.Change(TimeSpan.Zero, m_Span)
@@ -142,7 +147,9 @@ Namespace ICS.Libraries.Core
 		Public Sub WorkDone(ByVal anNextStep As eNextStep)
 			SyncLock Me
 				m_bWorking = False
-				m_nSignalState = eSignalState.Signaled
+				If Not m_bRestart Then m_nSignalState = eSignalState.Signaled
+				If m_bRestart AndAlso m_bRunning Then m_Timer.Change(TimeSpan.Zero, m_Span)
+				m_bRestart = False
 			End SyncLock
 			If anNextStep = eNextStep.Discard Then
 				[Stop]()

@@ -170,6 +170,24 @@ Public Class DeviceTransferTests
 		b.Mirror.StopReadGroupCyclic("cyc", False)
 	End Sub
 
+	''' <summary>A restart while a cycle reads runs a validating cycle as soon as that one ends.</summary>
+	<Fact>
+	Public Sub CyclicRead_RestartDuringCycle_NextCycleValidates()
+		Dim b As New CTestBench()
+		Dim aGroup As CGroup = b.Mirror.GetGroup("Measurement")
+		b.Device.ResponseDelay = 300
+		Assert.True(b.Mirror.StartReadGroupCyclic("cyc", aGroup, False, True, 100))
+		' The validate list is answered; the cycle's group read is still in flight.
+		Assert.True(CTestBench.WaitFor(Function() b.Device.RequestCount > 0))
+		Assert.True(b.Mirror.StartReadGroupCyclic("cyc", aGroup, False, True, 1000))
+		Assert.True(CTestBench.WaitFor(Function() Value(b, "TEMP") = "21.7"))
+		Dim nValidatingCycle As Integer = b.Device.RequestCount
+		b.Device.SetValue("0x0101", "30")
+		Assert.True(CTestBench.WaitFor(Function() Value(b, "TEMP") = "30"))
+		Assert.Equal(2 * nValidatingCycle, b.Device.RequestCount)
+		b.Mirror.StopReadGroupCyclic("cyc", False)
+	End Sub
+
 	<Fact>
 	Public Sub CyclicRead_FailedCycle_DiscardsTheJob()
 		Dim b As New CTestBench()
