@@ -214,7 +214,7 @@ Public Class CCommandStatementEnumerator
 			Return False
 		End If
 		m_LoopIndex += 1
-		Return True
+		Return m_LoopIndex < m_Statement.Count
 	End Function
 
 	''' <summary>Stellt auf den Anfang der Schleife.</summary>
@@ -392,6 +392,7 @@ Public Class CCommandFlowClass
 
 		m_CmdType = aCmdType
 		m_Statement = aStatement
+		m_Enumerator = Nothing
 		Return True
 	End Function
 

@@ -75,12 +75,14 @@ Public Class CommandStatementTests
 		Assert.True(f.Create(CCommand.eType.ctRead, s))
 		Assert.True(f.IsRead)
 		Dim aSeen As New List(Of String)
-		Do While Not f.CurrentStatement Is Nothing
+		Do
 			aSeen.Add(f.CurrentStatement.Values(0).ToString())
-			Assert.True(f.MoveNextStatement())
-		Loop
+		Loop While f.MoveNextStatement()
 		Assert.Equal("1,3,5", String.Join(",", aSeen))
 		Assert.False(f.MoveNextStatement())
+		' Create again starts the new statement's items from the first.
+		Assert.True(f.Create(CCommand.eType.ctRead, New CEnumeratedStatement(New String() {"L"}, V("a", "b"), Parent())))
+		Assert.Equal("a", f.CurrentStatement.Values(0).ToString())
 		Dim w As New CCommandFlowClass()
 		Assert.True(w.Create(CCommand.eType.ctWrite, s))
 		Assert.False(w.IsRead)
