@@ -337,7 +337,7 @@ Public MustInherit Class CMirror
     aValidateList = ValidateParamList
     If aValidateList Is Nothing Then Return Nothing
 
-    m_CallContext.OriginAction = CCallContext.eAction.caGroupRead
+    m_CallContext.OriginAction = CCallContext.eAction.caGroupWrite
 
     'Markiere die Das Device als 'communicating'
     If Not m_DeviceProvider.OnDoTransaction(aProgress) Then
@@ -390,7 +390,7 @@ Public MustInherit Class CMirror
       Return CScheduledJob.eWorkState.Working
     End If
     'when read or validate  error, stop job
-    aNextStep = CScheduledJob.eNextStep.ContinueWork
+    aNextStep = CScheduledJob.eNextStep.Discard
     Return CScheduledJob.eWorkState.Done
   End Function
 #End Region
@@ -785,6 +785,7 @@ Public MustInherit Class CMirror
       'Create Parser and m_Dependences
       Dim aParser As CZenvitecDependParser = CreateParser(aModelBase, False)
       If aParser Is Nothing Then
+        aTable.Close()
         Return False
       End If
 

@@ -695,11 +695,17 @@ Public MustInherit Class CTransServer
 		' their language tables are needed below.
 		If Not m_ComModule Is Nothing Then
 			aComBase = aModelBase.CreateCommunicationBase
-			If aComBase Is Nothing OrElse Not aComBase.Open Then Return False
+			If aComBase Is Nothing OrElse Not aComBase.Open Then
+				aModelBase.Close()
+				Return False
+			End If
 		End If
 		If Not m_ChannelModule Is Nothing Then
 			aChnBase = aModelBase.CreateChannelBase
-			If aChnBase Is Nothing OrElse Not aChnBase.Open Then Return False
+			If aChnBase Is Nothing OrElse Not aChnBase.Open Then
+				aModelBase.Close()
+				Return False
+			End If
 		End If
 		SetLanguage = aModelBase.OpenLanguage(anLCID)
 		If SetLanguage Then
