@@ -200,7 +200,7 @@ Public Class CCommandStatementEnumerator
 		End Get
 	End Property
 
-	Private ReadOnly Property ICommandStatementEnumerator_Current() As Object Implements System.Collections.IEnumerator.Current
+	Private ReadOnly Property IEnumerator_Current() As Object Implements System.Collections.IEnumerator.Current
 		Get
 			Return Current
 		End Get
@@ -374,16 +374,16 @@ End Class
 ''' <remarks>Dient als Hilfklasse für den ChanelAccessor</remarks>
 Public Class CCommandFlowClass
 
-	Private m_CmdType As CCommand.eType = 0					' Typ der Anweisung
+	Private m_CmdType As CCommand.eType = CCommand.eType.ctNone					' Typ der Anweisung
 	Private m_Enumerator As CCommandStatementEnumerator = Nothing
 	Private m_Statement As ICommandStatement = Nothing		' Die dazugehörigen Anweisungen
 
 	''' <summary>
-	''' Accepts only a command type other than 0 and an executable statement. On failure the
+	''' Accepts only a command type other than ctNone and an executable statement. On failure the
 	''' previous state is kept.
 	''' </summary>
 	Public Function Create(ByVal aCmdType As CCommand.eType, ByVal aStatement As ICommandStatement) As Boolean
-		If aCmdType = 0 OrElse aStatement Is Nothing Then
+		If aCmdType = CCommand.eType.ctNone OrElse aStatement Is Nothing Then
 			Return False
 		End If
 		If Not aStatement.IsExecutable() Then
@@ -400,7 +400,7 @@ Public Class CCommandFlowClass
 
 	Public ReadOnly Property IsExecutable() As Boolean
 		Get
-			If m_CmdType = 0 Then
+			If m_CmdType = CCommand.eType.ctNone Then
 				Return False
 			End If
 			Return Not m_Statement Is Nothing
