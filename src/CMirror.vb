@@ -176,7 +176,7 @@ Public MustInherit Class CMirror
     Dim dValue As Double
     Dim aValue As CProcessValue = m_StateTrigger.Value
     aValue.GetValue(dValue)
-    If dValue < 2147483647 Then
+    If dValue < Integer.MaxValue Then
       dValue = dValue + 1
     Else
       dValue = 0
@@ -278,9 +278,7 @@ Public MustInherit Class CMirror
       aOrderClient = New CProcessOrderClient(aTransGroup, AddressOf DoneValidate)
     End If
 
-    ' Passed as abIsComplete.
-    Dim aOrder As Boolean = True
-    Return GetConfirmedAsyncOrder(aParamList, aOrderClient, aOrder, eValidateType, CGroup.eTransDirection.Read, aProgress)
+    Return GetConfirmedAsyncOrder(aParamList, aOrderClient, True, eValidateType, CGroup.eTransDirection.Read, aProgress)
   End Function
 #End Region
 
@@ -333,8 +331,7 @@ Public MustInherit Class CMirror
     Static pDoneWriteGroup As New CTransClient.DispatchDelegate(AddressOf DoneWriteGroup)
 
     'Validiere die Parameterliste
-    Dim aValidateList As CProcessTagList = Nothing
-    aValidateList = ValidateParamList
+    Dim aValidateList As CProcessTagList = ValidateParamList
     If aValidateList Is Nothing Then Return Nothing
 
     m_CallContext.OriginAction = CCallContext.eAction.caGroupWrite
@@ -494,7 +491,6 @@ Public MustInherit Class CMirror
     ' CancelCommandOrder may respond on it.
     Dim aTransArgs() As Object = COrder.PackTransArgs(COrder.eValidateType.None, abIsComplete, abIsPrivateFunc, aProgress)
 
-    'read ttt
     If aTransClient.Direction = CGroup.eTransDirection.Read Then
       Return AsyncReadTagList(aParamList, aDoClient, aTransArgs)
     Else
@@ -738,16 +734,16 @@ Public MustInherit Class CMirror
       Return False
     End If
 
-    Dim aTableR01 As New CZenvitecMainTable
-    If aTableR01.Open(aModelBase.ModelDatabase) = False Then
+    Dim aMainTable As New CZenvitecMainTable
+    If aMainTable.Open(aModelBase.ModelDatabase) = False Then
       Return False
     End If
-    Dim aTableTR04 As New CZenvitecSDCTable
-    If aTableTR04.Open(aModelBase.ModelDatabase, aTableR01.PrimProtocol) = False Then
+    Dim aSDCTable As New CZenvitecSDCTable
+    If aSDCTable.Open(aModelBase.ModelDatabase, aMainTable.PrimProtocol) = False Then
       Return False
     End If
 
-    m_SDCTable = aParser.ParseBlockLinkedTable(aTableTR04)
+    m_SDCTable = aParser.ParseBlockLinkedTable(aSDCTable)
     Return (m_SDCTable Is Nothing) = False
   End Function
 #End Region
@@ -803,7 +799,7 @@ Public MustInherit Class CMirror
         aSelect = New CSelectEqual("From Table", "_PARAMETER")
         Dim aParameterTable As CZenvitecDependTable = aGroupsTable.Select(aSelect, String.Empty)
         aSelect = New CSelectEqual("From Table", "_SEPARATOR")
-        Dim aSeparatorTable2 As CZenvitecDependTable = aGroupsTable.Select(aSelect, String.Empty)
+        Dim aSeparatorItems As CZenvitecDependTable = aGroupsTable.Select(aSelect, String.Empty)
 
         Dim aGroups As CProcessGroupList = GetGroups(String.Empty)
         Dim aHT As New Hashtable
@@ -813,7 +809,7 @@ Public MustInherit Class CMirror
           If TypeOf aGroup Is CGroup Then
             Dim aGroupX As CGroup = aGroup
             'parameters initalisieren
-            aGroupX.PrepareInit(aDirectoryTable, aParameterTable, aSeparatorTable2, aSeparatorTable, aHT)
+            aGroupX.PrepareInit(aDirectoryTable, aParameterTable, aSeparatorItems, aSeparatorTable, aHT)
           End If
         Next
       End If
@@ -851,13 +847,13 @@ Public MustInherit Class CMirror
       End If
 
       'Parse MainTable
-      Dim aTableR01 As New CZenvitecMainTable
-      If aTableR01.Open(aModelDatabase) = True Then
-        m_MainTable = aParser.ParseTable(aTableR01, String.Empty, False)
+      Dim aMainTable As New CZenvitecMainTable
+      If aMainTable.Open(aModelDatabase) = True Then
+        m_MainTable = aParser.ParseTable(aMainTable, String.Empty, False)
 
         ' m_GlobalValidate exists only when the main table opens. NotifyGlobalValidate and
         ' DoGlobalValidate use it unchecked.
-        m_GlobalValidate = New CGlobalValidate(m_MainTable.GetDepend(aTableR01.GlobalValidateRow, "Name"))
+        m_GlobalValidate = New CGlobalValidate(m_MainTable.GetDepend(aMainTable.GlobalValidateRow, "Name"))
       End If
 
       'Read Main Depend Table
@@ -915,11 +911,12 @@ Public MustInherit Class CMirror
 
 #Region "Confirm Response COrder"
   ''' <summary>
-  ''' Sync-registered orders and a connect state other than 2 return 0. Return Nothing in an
-  ''' Integer function also yields 0, so orders that need no confirmation give the same result.
+  ''' Sync-registered orders and a connect state other than csConnected return 0. Return Nothing
+  ''' in an Integer function also yields 0, so orders that need no confirmation give the same
+  ''' result.
   ''' </summary>
   Protected Overrides Function ConfirmOrder(ByVal aOrder As CProcessOrder) As Integer
-    If aOrder.IsSyncRegistered OrElse (m_Provider.ConnectState <> 2) Then
+    If aOrder.IsSyncRegistered OrElse (m_Provider.ConnectState <> CTransServer.eConnectState.csConnected) Then
       Return 0
     End If
 
@@ -1139,7 +1136,6 @@ Public MustInherit Class CMirror
   End Sub
 
   Protected Overridable Sub OnJobTerminated(ByVal aJob As CScheduledJob)
-    Dim strKey As String = aJob.Key
   End Sub
 
 #End Region
@@ -1151,7 +1147,7 @@ Public MustInherit Class CMirror
   ''' in the main table is looked up in the device block under its own name.
   ''' </summary>
   Public Function GetParameter(ByVal astrName As String) As CParameter
-    Dim aGenericBlocks As CProcessBlock
+    Dim aDeviceBlock As CProcessBlock
     Dim strDepend As String = String.Empty
 
     Dim aMainParameter As CParameter = GetMainParameter(astrName, strDepend)
@@ -1164,8 +1160,8 @@ Public MustInherit Class CMirror
     End If
 
     'get paramter from device block
-    aGenericBlocks = GetDeviceBlockList()(0)
-    Return GetBlockParameter(aGenericBlocks, strDepend)
+    aDeviceBlock = GetDeviceBlockList()(0)
+    Return GetBlockParameter(aDeviceBlock, strDepend)
   End Function
 #End Region
 #End Region
@@ -1900,7 +1896,7 @@ Public MustInherit Class CMirror
   ''' Without a table the key is returned. If the key is not a text reference, whatever IsTextRef
   ''' left in aTextId is returned, which is empty unless it set it.
   ''' </summary>
-  Private Function MIDETRA_DTM_Model_DataModel_IMirrorGlobalData_GetLanguageText(ByVal astrKey As String) As String Implements MIDETRA.DTM.Model.DataModel.IMirrorGlobalData.GetLanguageText
+  Private Function IMirrorGlobalData_GetLanguageText(ByVal astrKey As String) As String Implements MIDETRA.DTM.Model.DataModel.IMirrorGlobalData.GetLanguageText
     If m_LanguageTable Is Nothing Then Return astrKey
     Dim aTextId As String = String.Empty
     If CZenvitecLanguageTable.IsTextRef(astrKey, aTextId) = False Then
@@ -1923,7 +1919,7 @@ Public MustInherit Class CMirror
     End Get
   End Property
 
-  Private ReadOnly Property MIDETRA_DTM_Model_DataModel_IMirrorGlobalData_ParameterNotify() As IParameterNotify Implements MIDETRA.DTM.Model.DataModel.IMirrorGlobalData.ParameterNotify
+  Private ReadOnly Property IMirrorGlobalData_ParameterNotify() As IParameterNotify Implements MIDETRA.DTM.Model.DataModel.IMirrorGlobalData.ParameterNotify
     Get
       Return Me
     End Get
@@ -1945,7 +1941,7 @@ Public MustInherit Class CMirror
   ''' Flags are tested bitwise, so one event can carry both. A trigger write is recorded even when
   ''' no state trigger exists. A value update increments only when it does.
   ''' </summary>
-  Private Sub MIDETRA_DTM_Model_DataModel_IFunctionNotify_Notify(ByVal anEventId As IFunctionNotify.ftEvent) Implements IFunctionNotify.Notify
+  Private Sub IFunctionNotify_Notify(ByVal anEventId As IFunctionNotify.ftEvent) Implements IFunctionNotify.Notify
     'Action could be:
     'IFunctionNotify.ftEvent.enTriggerWrite Or IFunctionNotify.ftEvent.enTriggerExecute
     If (anEventId And IFunctionNotify.ftEvent.enTriggerWrite) = IFunctionNotify.ftEvent.enTriggerWrite Then
@@ -1962,7 +1958,7 @@ Public MustInherit Class CMirror
     End If
   End Sub
 
-  Private Function MIDETRA_DTM_Model_DataModel_IParameterNotify_SetValue(ByVal aParameter As CParameter, ByVal aValue As CProcessValue) As Boolean Implements IParameterNotify.SetValue
+  Private Function IParameterNotify_SetValue(ByVal aParameter As CParameter, ByVal aValue As CProcessValue) As Boolean Implements IParameterNotify.SetValue
     Return SetValue(aParameter, aValue)
   End Function
 
