@@ -63,8 +63,8 @@ Public MustInherit Class CTransServer
 	Private Event ICommunication_ReadAsyncEvent As ReadResultEventHandler Implements ICommunication.ReadAsyncEvent
 	Private Event ICommunication_WriteAsyncEvent As CommunicationResultEventHandler Implements ICommunication.WriteAsyncEvent
 	Private Event ICommunication_ErrorAsyncEvent As CommunicationResultEventHandler Implements ICommunication.ErrorAsyncEvent
-	Private Event ICommunication_OnDisconnect As ICommunicationRemote.OnDisconnectEventHandler Implements ICommunicationRemote.OnDisconnect
-	Private Event ICommunication_CreateEventStream As ICommunicationRemote.CreateEventStreamEventHandler Implements ICommunicationRemote.CreateEventStream
+	Private Event ICommunicationRemote_OnDisconnect As ICommunicationRemote.OnDisconnectEventHandler Implements ICommunicationRemote.OnDisconnect
+	Private Event ICommunicationRemote_CreateEventStream As ICommunicationRemote.CreateEventStreamEventHandler Implements ICommunicationRemote.CreateEventStream
 
 	Sub New()
 
@@ -127,7 +127,7 @@ Public MustInherit Class CTransServer
 
 		' The stream is announced with the total count before any event, and all reads come
 		' before all errors.
-		RaiseEvent ICommunication_CreateEventStream(aCount)
+		RaiseEvent ICommunicationRemote_CreateEventStream(aCount)
 		RaiseReadEvents(aReads)
 		RaiseErrorEvents(aErrors)
 		Return True
@@ -161,7 +161,7 @@ Public MustInherit Class CTransServer
 		Dim aCount As Integer = aWrites.Length + aErrors.Length
 		If aCount = 0 Then Return True
 
-		RaiseEvent ICommunication_CreateEventStream(aCount)
+		RaiseEvent ICommunicationRemote_CreateEventStream(aCount)
 		RaiseWriteEvents(aWrites)
 		RaiseErrorEvents(aErrors)
 		Return True
@@ -262,7 +262,6 @@ Public MustInherit Class CTransServer
 	''' <param name="anErrorCode">Error code</param>
 	''' <returns></returns>
 	Protected Function CancelCommandList(ByVal aAsyncCommandList As CAsyncCommandList, ByVal anErrorCode As CCommandOrder.eResponseCode) As CProcessOrder.eState
-		Dim aOrder As CCommandOrder = aAsyncCommandList.Order
 		Return CancelCommandOrder(aAsyncCommandList.Order, aAsyncCommandList.Callback, anErrorCode)
 	End Function
 
@@ -303,14 +302,14 @@ Public MustInherit Class CTransServer
 	''' <param name="aOrder">The process order to execute</param>
 	''' <returns>The state of the order.</returns>
 	Protected Function ExecuteProcessOrder(ByVal aCmdType As CCommand.eType, ByVal aOrder As CProcessOrder, ByVal apCallback As CProcessOrder.ProcessCallbackDelegate) As CProcessOrder.eState
-		Dim aOrder2 As COrder = aOrder
+		Dim aDoOrder As COrder = aOrder
 		Dim aList As CAsyncCommandList
 		' This is the result if list creation fails without setting anRes.
 		Dim anResult As CProcessOrder.eState = CProcessOrder.eState.Cancel
 		aList = Nothing
 		' Orders without a validate type use the requested command type. All other orders go
 		' through the validation read.
-		If aOrder2.ValidateType = COrder.eValidateType.None Then
+		If aDoOrder.ValidateType = COrder.eValidateType.None Then
 			aList = CreateAsyncCommandList(aCmdType, aOrder, apCallback, anResult)
 		Else
 			aList = CreateValidateCommandList(aOrder, apCallback, anResult)
@@ -325,10 +324,10 @@ Public MustInherit Class CTransServer
 	''' <param name="aCmdType">The command type</param>
 	''' <param name="aStatement">The statement</param>
 	Protected Sub ExecuteAsyncGroup(ByVal aCmdType As CCommand.eType, ByVal aStatement As CCommandStatement)
-		Dim aCmd2 As New CCommandFlowClass
+		Dim aFlowClass As New CCommandFlowClass
 		Dim nRes As CCommandOrder.eResponseCode = CCommandOrder.eResponseCode.coSuccess
 		Dim aMirror As CMirror = Me.Mirror
-		If aCmd2.Create(aCmdType, aStatement) Then
+		If aFlowClass.Create(aCmdType, aStatement) Then
 			Dim strInvokeId As String = Guid.NewGuid.ToString
 			' Only the first group call after openConnection with csValidationNotYet
 			' validates. After that the state becomes csValidationNotDown and later calls skip
@@ -336,9 +335,9 @@ Public MustInherit Class CTransServer
 			Dim bValidate As Boolean = (m_nValidateType <> TValidateType.csValidationNotDown)
 			If m_nValidateType = TValidateType.csValidationNotYet Then m_nValidateType = TValidateType.csValidationNotDown
 			If aCmdType = CCommand.eType.ctRead Then
-				nRes = aMirror.ReadCommandFlowClass(strInvokeId, aCmd2, bValidate, AddressOf PrivateFunctionReadCallback)
+				nRes = aMirror.ReadCommandFlowClass(strInvokeId, aFlowClass, bValidate, AddressOf PrivateFunctionReadCallback)
 			Else
-				nRes = aMirror.WriteCommandFlowClass(strInvokeId, aCmd2, bValidate, AddressOf PrivateFunctionWriteCallback)
+				nRes = aMirror.WriteCommandFlowClass(strInvokeId, aFlowClass, bValidate, AddressOf PrivateFunctionWriteCallback)
 			End If
 		Else
 			' A statement that cannot be turned into a flow class is reported as a wrong
@@ -349,7 +348,7 @@ Public MustInherit Class CTransServer
 		' translated text. No event stream is announced first.
 		If nRes <> CCommandOrder.eResponseCode.coSuccess Then
 			Dim aText As String = aMirror.GetDictonaryText(CCommandOrder.GetResponseCodeKey(nRes))
-			Dim aError As CProcessTagErrorCode = New CProcessTagErrorCode(CInt(nRes), CProcessTagErrorCode.eTier.tError, aText)
+			Dim aError As CProcessTagErrorCode = New CProcessTagErrorCode(nRes, CProcessTagErrorCode.eTier.tError, aText)
 			RaiseErrorEvents(CCommunicationItem.CreateFrom(aStatement.ServerKeys, aError))
 		End If
 	End Sub
@@ -398,7 +397,7 @@ Public MustInherit Class CTransServer
 	Protected Sub OnTerminateGUI()
            ' False tells clients that the connection was lost on the GUI side and cannot be
            ' terminated.
-           RaiseEvent ICommunication_OnDisconnect(False)
+           RaiseEvent ICommunicationRemote_OnDisconnect(False)
 	End Sub
 
 	''' <summary>This method will be called as soon as a list has been completed</summary>
@@ -606,7 +605,7 @@ Public MustInherit Class CTransServer
 		aMirror = Me.Mirror
 		aMirror.OnDisconnectDevice()
            ' True marks a disconnect from this side. OnTerminateGUI raises False.
-           RaiseEvent ICommunication_OnDisconnect(True)
+           RaiseEvent ICommunicationRemote_OnDisconnect(True)
 		Return True
 	End Function
 
@@ -622,7 +621,7 @@ Public MustInherit Class CTransServer
 		If aOrder Is Nothing Then Return Nothing
 		Dim anResult As CProcessOrder.eState = CProcessOrder.eState.Unknown
 		' A validated order always yields read commands, the same as in the write variant.
-		If ((CType(aOrder, COrder).ValidateType = COrder.eValidateType.None)) Then
+		If aOrder.ValidateType = COrder.eValidateType.None Then
 			Return CreateAsyncCommandList(CCommand.eType.ctRead, aOrder, Nothing, anResult)
 		Else
 			Return CreateValidateCommandList(aOrder, Nothing, anResult)
@@ -642,7 +641,7 @@ Public MustInherit Class CTransServer
 		If aOrder Is Nothing Then Return Nothing
 		Dim anResult As CProcessOrder.eState = CProcessOrder.eState.Unknown
 		' A validated order yields read commands here too, not write commands.
-		If ((CType(aOrder, COrder).ValidateType = COrder.eValidateType.None)) Then
+		If aOrder.ValidateType = COrder.eValidateType.None Then
 			Return CreateAsyncCommandList(CCommand.eType.ctWrite, aOrder, Nothing, anResult)
 		Else
 			Return CreateValidateCommandList(aOrder, Nothing, anResult)
@@ -652,11 +651,11 @@ Public MustInherit Class CTransServer
 	''' <summary>Writes a group to the device</summary>
 	''' <param name="astrInvokeId">A unique order id for the server step</param>
 	''' <param name="astrGroupPath">The path of the group to write</param>
-	''' <param name="abReadChilds">True if child groups should be included</param>
+	''' <param name="abWriteChilds">True if child groups should be included</param>
 	''' <returns>The result</returns>
-	Public Function WriteGroup(ByVal astrInvokeId As String, ByVal astrGroupPath As String, ByVal abReadChilds As Boolean) As Boolean
+	Public Function WriteGroup(ByVal astrInvokeId As String, ByVal astrGroupPath As String, ByVal abWriteChilds As Boolean) As Boolean
 		Dim aMirror As CMirror = Me.Mirror
-		WriteGroup = aMirror.WriteGroup(astrInvokeId, astrGroupPath, abReadChilds)
+		WriteGroup = aMirror.WriteGroup(astrInvokeId, astrGroupPath, abWriteChilds)
 	End Function
 
 
@@ -750,13 +749,9 @@ Public MustInherit Class CTransServer
 
 	''' <summary>save the read original values</summary>
 	Public Overrides Function GetTransId(ByVal astrBlockName As String, ByVal astrTagAdress As String, ByVal aType As System.TypeCode, ByVal aTransId As IProcessTransId) As IProcessTransId
-		Dim aTransId2 As IProcessTransId
-		Dim pTransId As CSDCTransId
 		' An undefined id is created by the base class and wrapped as a CSDCTransId.
 		If Not aTransId.IsDefined Then
-			aTransId2 = MyBase.GetTransId(astrBlockName, astrTagAdress, aType, aTransId)
-			pTransId = New CSDCTransId(aTransId2)
-			Return pTransId
+			Return New CSDCTransId(MyBase.GetTransId(astrBlockName, astrTagAdress, aType, aTransId))
 		End If
 		' Defined ids are changed only during ReadServerTransId in CreateCommunicationModule.
 		' Outside that call they are returned unchanged.
@@ -826,13 +821,13 @@ Public MustInherit Class CTransServer
 	End Sub
 
 	Private Sub ICommunication_abortAllAsync() Implements ICommunication.abortAllAsync
-		Dim hs As New ArrayList
+		Dim aKeys As New ArrayList
 		' The keys are copied first, so the loop stays valid if cancelling removes entries
 		' from m_CurrentExecuted.
-		hs.AddRange(m_CurrentExecuted.Keys)
+		aKeys.AddRange(m_CurrentExecuted.Keys)
 
-		For i As Integer = 0 To hs.Count - 1
-			Dim key As String = hs.Item(i)
+		For i As Integer = 0 To aKeys.Count - 1
+			Dim key As String = aKeys.Item(i)
 			Dim list As CAsyncCommandList = m_CurrentExecuted.Item(key)
 			' Only lists marked IsPrivateFunc are aborted. Other running lists are left alone.
 			If Not list Is Nothing AndAlso list.IsPrivateFunc Then CancelExecutingCommandList(list)

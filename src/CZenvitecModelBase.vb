@@ -283,8 +283,7 @@ Public Class CZenvitecModelBase
 	''' A new table on every call. It is not kept, so Close does not close it.
 	''' </summary>
 	Public Overrides Function GetGroupTable() As CProcessGroupTable
-		Dim groupTable As New CZenvitecGroupTable(m_ModelDatabase)
-		Return groupTable
+		Return New CZenvitecGroupTable(m_ModelDatabase)
 	End Function
 
 	Public Overrides Function CreateGroupDesc() As CProcessGroupDesc
