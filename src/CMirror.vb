@@ -719,8 +719,8 @@ Public MustInherit Class CMirror
 
 #Region "Zenvitec ModelDatabase"
   Protected Function GetZenvitecDatabase(ByVal aModelBase As IPC.CProcessModelBase) As CZenvitecDatabase
-    Dim aModelBase2 As CModelBase = aModelBase
-    Dim aZenvitecModelDatabase As CZenvitecModelDatabase = aModelBase2.ModelDatabase
+    Dim aDataModelBase As CModelBase = aModelBase
+    Dim aZenvitecModelDatabase As CZenvitecModelDatabase = aDataModelBase.ModelDatabase
     Return aZenvitecModelDatabase.Database
   End Function
 
@@ -752,8 +752,8 @@ Public MustInherit Class CMirror
   ''' The joined tree table is created for the singleton block name before the main block.
   ''' </summary>
   Protected Overrides Function ConfirmCreate(ByVal aModelBase As IPC.CProcessModelBase) As Boolean
-    Dim aModelBase2 As CModelBase = aModelBase
-    Dim aZenvitecModelDatabase As CZenvitecModelDatabase = aModelBase2.ModelDatabase
+    Dim aDataModelBase As CModelBase = aModelBase
+    Dim aZenvitecModelDatabase As CZenvitecModelDatabase = aDataModelBase.ModelDatabase
     Dim aDatabase As CZenvitecDatabase = aZenvitecModelDatabase.Database
 
     Dim strSelfNames(0) As String
@@ -816,8 +816,8 @@ Public MustInherit Class CMirror
 
       'Parse Block Tables
       'create ModelDatabse
-      Dim aModelBase2 As CModelBase = aModelBase
-      Dim aModelDatabase As CModelDatabase = aModelBase2.ModelDatabase
+      Dim aDataModelBase As CModelBase = aModelBase
+      Dim aModelDatabase As CModelDatabase = aDataModelBase.ModelDatabase
 
       Dim aBlockKey As IPC.CProcessKey = IPC.CProcessKey.cEmptyKey
       Dim aBlockName As String = String.Empty
@@ -834,7 +834,7 @@ Public MustInherit Class CMirror
             bSucceeded = False
           Else
             aBlock.PrepareInit(aDependTable)
-            aModelBase2.AddBlockDependTable(aBlockKey, aDependTable)
+            aDataModelBase.AddBlockDependTable(aBlockKey, aDependTable)
           End If
         End If
       Next
@@ -1736,8 +1736,8 @@ Public MustInherit Class CMirror
       Dim aBlock As CProcessBlock = GetDeviceBlockList()(0)
       If (aBlock Is Nothing) Then Return Nothing
 
-      Dim aModelBase2 As CModelBase = aModelBase
-      Dim aZenvitecModelDatabase As CZenvitecModelDatabase = aModelBase2.ModelDatabase
+      Dim aDataModelBase As CModelBase = aModelBase
+      Dim aZenvitecModelDatabase As CZenvitecModelDatabase = aDataModelBase.ModelDatabase
       Dim aDependParser As CZenvitecDependParser = CreateDependParser(aZenvitecModelDatabase)
 
       If aDependParser.Create(aGroupList, Blocks, aBlock.Key, Me, Me) = False Then
