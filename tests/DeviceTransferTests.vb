@@ -57,7 +57,6 @@ Public Class DeviceTransferTests
 		Return aSteps
 	End Function
 
-	' J12
 	<Fact>
 	Public Sub ReadCompleteDevice_ReportsProgress_LoadsModel_CountsTrigger_FillsVirtualStore()
 		Dim b As New CTestBench()
@@ -75,7 +74,6 @@ Public Class DeviceTransferTests
 		Assert.Equal("21.7", aTemp.Value.ToString())
 	End Sub
 
-	' J13
 	<Fact>
 	Public Sub WriteCompleteDevice_WritesModelValues()
 		Dim b As New CTestBench()
@@ -96,7 +94,6 @@ Public Class DeviceTransferTests
 		Assert.Equal(2, b.Device.RequestCount)
 	End Sub
 
-	' J14
 	<Fact>
 	Public Sub ReadGroup_ChildGroupReadsOnlyItsOwn_RootWithChildrenReadsAll()
 		Dim b As New CTestBench()
@@ -131,7 +128,6 @@ Public Class DeviceTransferTests
 		Assert.Equal(0, b.Device.RequestCount)
 	End Sub
 
-	' J17
 	<Fact>
 	Public Sub CyclicRead_RepeatsValidatingOnlyFirst_StopsOnStop_RefusesZeroInterval()
 		Dim b As New CTestBench()
@@ -203,7 +199,6 @@ Public Class DeviceTransferTests
 		Assert.Equal(nCount, b.Device.RequestCount)
 	End Sub
 
-	' J18
 	<Fact>
 	Public Sub GlobalUpdate_TagNamesFollowStateTrigger_TreeNamesFollowTree()
 		Dim b As New CTestBench()
@@ -232,7 +227,6 @@ Public Class DeviceTransferTests
 		Assert.False(aServer.Register(Nothing))
 	End Sub
 
-	' J19
 	<Fact>
 	Public Sub Notify_CountsTriggerAndRecordsTriggerWrite_SetValueSets()
 		Dim aMirror As New CContextMirror(New Example.CExampleServer(Example.Program.ModelPath, Example.Program.CreateDevice()))
@@ -257,7 +251,6 @@ Public Class DeviceTransferTests
 		Assert.Same(aMirror, aGlobal.ParameterNotify)
 	End Sub
 
-	' J20
 	<Fact>
 	Public Sub DependParseProvider_LendsTheMirrorsCollections_TakesThemBackAndCloses()
 		Dim b As New CTestBench(False)
@@ -275,7 +268,6 @@ Public Class DeviceTransferTests
 		aProvider.Completed(aNext)
 	End Sub
 
-	' J4 (the mirror's and the channel module's switch and GetDictionaryTexts are in ModelTests and ConnectTests)
 	<Fact>
 	Public Sub SetLanguage_WhileConnected_SwitchesTheCommunicationTexts()
 		Dim b As New CTestBench()

@@ -21,7 +21,6 @@ Public Class TransferTests
 		Assert.Equal(astrText, aItem.ResponseCodeText)
 	End Sub
 
-	' J9
 	<Fact>
 	Public Sub ReadItems_GroupAnnouncesStreamAndReportsDeviceValues()
 		Dim aBench As New CTestBench()
@@ -41,7 +40,6 @@ Public Class TransferTests
 		Assert.True(aBench.Reads.All(Function(r) r.Item = "0x0105"))
 	End Sub
 
-	' J10
 	<Fact>
 	Public Sub WriteItems_DeviceTakesValuesAndReadGivesThemBack()
 		Dim aBench As New CTestBench()
@@ -91,7 +89,6 @@ Public Class TransferTests
 		Assert.False(aBench.Communication.openConnection(TValidateType.csValidationNotYet))
 	End Sub
 
-	' J11
 	''' <summary>The device requests a read of 0x0101 costs: 3 when validated, 1 when not.</summary>
 	Private Shared Function ReadCost(ByVal aBench As CTestBench) As Integer
 		Dim nBefore As Integer = aBench.Device.RequestCount
@@ -128,7 +125,6 @@ Public Class TransferTests
 		Assert.Equal("0x0101", aBench.Errors(0).Item)
 	End Sub
 
-	' J15
 	Private Class CClient
 		Implements IProcessObject
 		Public ReadOnly Property InvokeId() As String Implements IProcessObject.InvokeId
@@ -191,7 +187,6 @@ Public Class TransferTests
 		Assert.Equal("The device has no such item", aOrder.ErrorCode.ErrorText)
 	End Sub
 
-	' J16
 	<Fact>
 	Public Sub Cancel_AbortAllSilencesRunningItemReads()
 		Dim aBench As New CTestBench()
